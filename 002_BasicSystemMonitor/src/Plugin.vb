@@ -19,7 +19,7 @@ Public Class Plugin
     ''' The thread is created along with the Plugin but only started in Initialize. A Thread can be
     ''' started only once, so Initialize must run at most once per Plugin instance.
     ''' </summary>
-    Private EventManagerThread As New Thread(AddressOf EventManager.Process)
+    Private EventManagerThread As New Thread(AddressOf EventManager.Start)
 
     Private BaseStartupDelay As Long
     Private BaseHost As String
