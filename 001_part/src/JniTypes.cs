@@ -1,0 +1,48 @@
+using System.Runtime.InteropServices;
+
+// jni.h's environment: one field, the pointer to the JNI function table.
+[StructLayout(LayoutKind.Sequential)]
+public unsafe struct JNIEnv_
+{
+	public void** functions;
+}
+
+// jni.h's jstring target: opaque, only ever handled through a pointer.
+public struct _jstring
+{
+}
+
+// The handle slot: a GCHandle kept as a 32-bit int at offset 0.
+[StructLayout(LayoutKind.Sequential)]
+public struct k
+{
+	public int handle;
+}
+
+// The native object that keeps the plugin: its handle slot sits at offset 0.
+[StructLayout(LayoutKind.Sequential)]
+public struct NativeObjectPointer
+{
+	public k handle;
+}
+
+public partial class Module
+{
+	// Indexes of GetStringChars and ReleaseStringChars in the JNI function table
+	const int GetStringCharsIndex = 165;
+	const int ReleaseStringCharsIndex = 166;
+
+	// jni.h's GetStringChars
+	public static unsafe ushort* ar(JNIEnv_* env, _jstring* jstr, byte* isCopy)
+	{
+		var getStringChars = (delegate* unmanaged[Cdecl]<JNIEnv_*, _jstring*, byte*, ushort*>)env->functions[GetStringCharsIndex];
+		return getStringChars(env, jstr, isCopy);
+	}
+
+	// jni.h's ReleaseStringChars
+	public static unsafe void at(JNIEnv_* env, _jstring* jstr, ushort* chars)
+	{
+		var releaseStringChars = (delegate* unmanaged[Cdecl]<JNIEnv_*, _jstring*, ushort*, void>)env->functions[ReleaseStringCharsIndex];
+		releaseStringChars(env, jstr, chars);
+	}
+}
