@@ -97,7 +97,7 @@ Public Class InLibraryIntermediary
 
         Try
 
-            SystemMonitorModule.ExcludeListChanged("MIMIC_TEXT=" + AlarmLimit.ToString)
+            SystemMonitorModule.AlarmLimitChanged("MIMIC_TEXT=" + AlarmLimit.ToString)
 
         Catch ex As Exception
 
