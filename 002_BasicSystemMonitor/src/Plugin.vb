@@ -379,13 +379,11 @@ Public Class Plugin
     End Function
 
 
-    ''' <summary>
-    ''' No value is ever assigned, so this returns False even when the push succeeds.
-    ''' </summary>
     Public Function RefreshData() As Boolean
         Try
             'Simply push notification to clients for an update
             EventManager.InitiateRefreshPush()
+            Return True
         Catch ex As Exception
             ReportException(ex)
         End Try
@@ -397,6 +395,7 @@ Public Class Plugin
     Public Function StartFiringDiskUsageStatisticsChange() As Boolean
         Try
             EventManager.FireDiskUsageStatisticsChange = True
+            Return True
         Catch ex As Exception
             ReportException(ex)
         End Try
@@ -405,6 +404,7 @@ Public Class Plugin
     Public Function StopFiringDiskUsageStatisticsChange() As Boolean
         Try
             EventManager.FireDiskUsageStatisticsChange = False
+            Return True
         Catch ex As Exception
             ReportException(ex)
         End Try
