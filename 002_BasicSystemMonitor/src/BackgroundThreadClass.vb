@@ -585,18 +585,18 @@ Class BackgroundThreadClass
                         GraphicsObjectGraph.FillRectangle(New SolidBrush(GetColor(-1)), i * GraphGridSize + 5, 150, GraphGridSize - 20, GraphHeight - 100)
 
                         'Draw the box border
-                        Dim GraphPen As Pen = New Pen(BorderColor)
+                        Dim GraphPen As Pen = New Pen(BorderColor, BorderThickness)
                         ' Columns are GraphWidth divided by DriveCount, rounded. Three drives give
                         ' 341 px columns, each box 321 px wide starting at x = i * 341 + 5. The
                         ' bar colour is GetColor of the used percentage, recovered by dividing by
                         ' HeightModifier.
-                        GraphicsObjectGraph.DrawRectangle(GraphPen, i * GraphGridSize + 5, 150, GraphGridSize - 20, GraphHeight - 100)
+                        If DrawBorders Then GraphicsObjectGraph.DrawRectangle(GraphPen, i * GraphGridSize + 5, 150, GraphGridSize - 20, GraphHeight - 100)
 
                         'Draw the disk usage statistics
                         GraphicsObjectGraph.FillRectangle(New SolidBrush(GetColor(CInt(DiskUsageStatistic / HeightModifier))), CSng(i * GraphGridSize + 5), CSng(GraphHeight - DiskUsageStatistic + 100), CSng(GraphGridSize - 20), CSng(DiskUsageStatistic - 100))
 
                         'Draw the disk usage statistics
-                        GraphicsObjectGraph.DrawRectangle(GraphPen, CSng(i * GraphGridSize + 5), CSng(GraphHeight + 100 - DiskUsageStatistic), CSng(GraphGridSize - 20), CSng(DiskUsageStatistic - 100))
+                        If DrawBorders Then GraphicsObjectGraph.DrawRectangle(GraphPen, CSng(i * GraphGridSize + 5), CSng(GraphHeight + 100 - DiskUsageStatistic), CSng(GraphGridSize - 20), CSng(DiskUsageStatistic - 100))
 
                         'Draw the text
                         Dim LabelFont As New Font("Tahoma", LabelFontSize, FontStyle.Bold)
