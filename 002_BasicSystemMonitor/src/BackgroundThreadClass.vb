@@ -415,7 +415,7 @@ Class BackgroundThreadClass
                         Else
                             'if this area is invoked, then the user is attempting to access
                             ' something outside the workbench root -- do not permit this action
-                            Err.Raise(4000, "A plugin has attempted to retrieve the value of a registry key outside the HKEY_CURRENT_USER or HKEY_LOCAL_MACHINE classes; this activity is explicitly disallowed.  The value of the '" & RegistryKeyName & "' registry key could not be determined.")
+                            Err.Raise(4000, , "A plugin has attempted to retrieve the value of a registry key outside the HKEY_CURRENT_USER or HKEY_LOCAL_MACHINE classes; this activity is explicitly disallowed.  The value of the '" & RegistryKeyName & "' registry key could not be determined.")
                         End If
                     End If
 
@@ -423,6 +423,7 @@ Class BackgroundThreadClass
                     Dim RegKeyValue As String = ""
                     ' A missing value yields the "" default rather than Nothing.
                     RegKeyValue = CStr(HereKey.GetValue(RegistryTail, ""))
+                    HereKey.Close()
 
                     'Return the valid registry key
                     Return RegKeyValue
@@ -489,12 +490,13 @@ Class BackgroundThreadClass
                         Else
                             'if this area is invoked, then the user is attempting to access
                             ' something outside the workbench root -- do not permit this action
-                            Err.Raise(4000, "A plugin has attempted to retrieve the value of a registry key outside the HKEY_CURRENT_USER or HKEY_LOCAL_MACHINE classes; this activity is explicitly disallowed.  The value of the '" & RegistryKeyName & "' registry key could not be determined.")
+                            Err.Raise(4000, , "A plugin has attempted to retrieve the value of a registry key outside the HKEY_CURRENT_USER or HKEY_LOCAL_MACHINE classes; this activity is explicitly disallowed.  The value of the '" & RegistryKeyName & "' registry key could not be determined.")
                         End If
                     End If
 
                     'Set the registry value
                     HereKey.SetValue(RegistryTail, ValueToSet)
+                    HereKey.Close()
 
                 Else
 
@@ -597,6 +599,7 @@ Class BackgroundThreadClass
 
                         'Draw the disk usage statistics
                         If DrawBorders Then GraphicsObjectGraph.DrawRectangle(GraphPen, CSng(i * GraphGridSize + 5), CSng(GraphHeight + 100 - DiskUsageStatistic), CSng(GraphGridSize - 20), CSng(DiskUsageStatistic - 100))
+                        GraphPen.Dispose()
 
                         'Draw the text
                         Dim LabelFont As New Font("Tahoma", LabelFontSize, FontStyle.Bold)
@@ -606,6 +609,7 @@ Class BackgroundThreadClass
                         ' The volume name is drawn vertically, 96 px below the drive name.
                         CurrentLocation.Y += 96
                         GraphicsObjectGraph.DrawString(DriveList(i).VolumeName, LabelFont, New SolidBrush(TextColor), CurrentLocation, ContentFormat)
+                        LabelFont.Dispose()
 
                     End If
 
@@ -617,6 +621,7 @@ Class BackgroundThreadClass
                 GraphicsObjectGraph.DrawString("Checking Disk Usage...", New Font("Tahoma", LabelFontSize), New SolidBrush(TextColor), New PointF(5, 5))
 
             End If
+            GraphicsObjectGraph.Dispose()
 
             'Save the graph
             DiskUsageGraph = GraphicalImage
@@ -665,6 +670,7 @@ Class BackgroundThreadClass
             'Warn the user that they are waiting for data
             GraphicsObjectGraph.Clear(Color.Transparent)
             GraphicsObjectGraph.DrawString("Checking Disk Usage...", New Font("Tahoma", LabelFontSize), New SolidBrush(TextColor), New PointF(5, 5))
+            GraphicsObjectGraph.Dispose()
             Return GraphicalImage
 
         Catch ex As Exception
