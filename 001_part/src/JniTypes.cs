@@ -28,9 +28,17 @@ public struct NativeObjectPointer
 
 public partial class Module
 {
-	// Indexes of GetStringChars and ReleaseStringChars in the JNI function table
+	// Indexes of GetStringLength, GetStringChars and ReleaseStringChars in the JNI function table
+	const int GetStringLengthIndex = 164;
 	const int GetStringCharsIndex = 165;
 	const int ReleaseStringCharsIndex = 166;
+
+	// jni.h's GetStringLength
+	public static unsafe int GetStringLength(JNIEnv_* env, _jstring* jstr)
+	{
+		var getStringLength = (delegate* unmanaged[Cdecl]<JNIEnv_*, _jstring*, int>)env->functions[GetStringLengthIndex];
+		return getStringLength(env, jstr);
+	}
 
 	// jni.h's GetStringChars
 	public static unsafe ushort* ar(JNIEnv_* env, _jstring* jstr, byte* isCopy)

@@ -36,9 +36,9 @@ partial class Module
 	{
 		ushort* jchars = ar(env, jstr, null);
 		
-		// The length comes from wcslen, so the text ends at the first zero character. The string
-		// is copied out before jchars is handed to at, and jchars is not touched after that.
-		string mstr = new string((char*)jchars, 0, (int)wcslen(jchars));
+		// The JNI buffer need not end in a zero character, so the length comes from the env. The
+		// string is copied out before jchars is handed to at, and jchars is not touched after that.
+		string mstr = new string((char*)jchars, 0, GetStringLength(env, jstr));
 
 		at(env, jstr, jchars);
 
