@@ -32,8 +32,8 @@ unsafe class Program
 		var env = (JNIEnv_*)JvmStandIn.NewEnv();
 		var p = (NativeObjectPointer*)Module.@new((uint)sizeof(NativeObjectPointer));
 		Module.init_native_object_pointer(p);
-		Module.set_handle((k*)p, new InLibraryIntermediary());
-		InLibraryIntermediary plugin = Module.get_handle((k*)p);
+		Module.set_handle((Handle*)p, new InLibraryIntermediary());
+		InLibraryIntermediary plugin = Module.get_handle((Handle*)p);
 		plugin.Startup();
 
 		if (args.Length > 0)

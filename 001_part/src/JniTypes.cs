@@ -14,7 +14,7 @@ public struct _jstring
 
 // The handle slot: a GCHandle kept as a 32-bit int at offset 0.
 [StructLayout(LayoutKind.Sequential)]
-public struct k
+public struct Handle
 {
 	public int handle;
 }
@@ -23,7 +23,7 @@ public struct k
 [StructLayout(LayoutKind.Sequential)]
 public struct NativeObjectPointer
 {
-	public k handle;
+	public Handle handle;
 }
 
 public partial class Module
@@ -41,14 +41,14 @@ public partial class Module
 	}
 
 	// jni.h's GetStringChars
-	public static unsafe ushort* ar(JNIEnv_* env, _jstring* jstr, byte* isCopy)
+	public static unsafe ushort* GetStringChars(JNIEnv_* env, _jstring* jstr, byte* isCopy)
 	{
 		var getStringChars = (delegate* unmanaged[Cdecl]<JNIEnv_*, _jstring*, byte*, ushort*>)env->functions[GetStringCharsIndex];
 		return getStringChars(env, jstr, isCopy);
 	}
 
 	// jni.h's ReleaseStringChars
-	public static unsafe void at(JNIEnv_* env, _jstring* jstr, ushort* chars)
+	public static unsafe void ReleaseStringChars(JNIEnv_* env, _jstring* jstr, ushort* chars)
 	{
 		var releaseStringChars = (delegate* unmanaged[Cdecl]<JNIEnv_*, _jstring*, ushort*, void>)env->functions[ReleaseStringCharsIndex];
 		releaseStringChars(env, jstr, chars);

@@ -10,22 +10,22 @@ partial class Module
 	[DllImport(@"msvcrt.dll", CallingConvention = CallingConvention.Cdecl, EntryPoint = "wcslen",
 		CharSet = CharSet.Ansi, ExactSpelling = false, PreserveSig = true)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe uint wcslen(ushort* p0);
+	public static extern unsafe uint wcslen(ushort* str);
 	
 	[DllImport(@"msvcrt.dll", CallingConvention = CallingConvention.Cdecl, EntryPoint = "memcpy",
 		CharSet = CharSet.Ansi, ExactSpelling = false, PreserveSig = true)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void * memcpy(void* p0, void* p1, uint p2);
+	public static extern unsafe void * memcpy(void* dest, void* src, uint count);
 	
 	[DllImport(@"msvcrt.dll", CallingConvention = CallingConvention.Cdecl, EntryPoint = "??" + "2" + "@" + "Y" + "A" + "P" + "AX" + "I" + "@" + "Z",
 		CharSet = CharSet.Ansi, ExactSpelling = false, PreserveSig = true)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void* @new(UInt32 p0);
+	public static extern unsafe void* @new(UInt32 size);
 	
 	[DllImport(@"msvcrt.dll", CallingConvention = CallingConvention.Cdecl, EntryPoint = "??" + "3" + "@" + "Y" + "A" + "X" + "P" + "AX" + "@" + "Z",
 		CharSet = CharSet.Ansi, ExactSpelling = false, PreserveSig = true)]
 	[SuppressUnmanagedCodeSecurity]
-	public static extern unsafe void delete(void* p0);
+	public static extern unsafe void delete(void* block);
 	
 	[MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
 	[SuppressUnmanagedCodeSecurity]
@@ -34,13 +34,14 @@ partial class Module
 	// Other utilities
 	public static unsafe string JStringToMgdString(JNIEnv_* env, _jstring* jstr)
 	{
-		ushort* jchars = ar(env, jstr, null);
+		ushort* jchars = GetStringChars(env, jstr, null);
 		
 		// The JNI buffer need not end in a zero character, so the length comes from the env. The
-		// string is copied out before jchars is handed to at, and jchars is not touched after that.
+		// string is copied out before jchars is handed to ReleaseStringChars, and jchars is not
+		// touched after that.
 		string mstr = new string((char*)jchars, 0, GetStringLength(env, jstr));
 
-		at(env, jstr, jchars);
+		ReleaseStringChars(env, jstr, jchars);
 
 		return mstr;
 	}
@@ -55,8 +56,8 @@ partial class Module
 	// native_object_pointer
 	public static unsafe NativeObjectPointer* init_native_object_pointer(NativeObjectPointer* t)
 	{
-		// The handle slot sits at offset zero of the object, so it can be treated as a k.
-		init_handle((k*)t);
+		// The handle slot sits at offset zero of the object, so it can be treated as a Handle.
+		init_handle((Handle*)t);
 		return t;
 	}
 	
@@ -76,17 +77,17 @@ partial class Module
 	
 	public static unsafe void cleanup_native_object_pointer(NativeObjectPointer* t)
 	{
-		cleanup_handle((k*)t);
+		cleanup_handle((Handle*)t);
 	}
 
 	// handle
-	public static unsafe k* init_handle(k* t)
+	public static unsafe Handle* init_handle(Handle* t)
 	{
 		*(int*)t = GCHandle.ToIntPtr(GCHandle.Alloc(null)).ToInt32();
 		return t;
 	}
 	
-	public static unsafe void cleanup_handle(k* t)
+	public static unsafe void cleanup_handle(Handle* t)
 	{
 		// The handle is kept as a 32-bit int in the first four bytes. init_handle must have run
 		// first. Afterwards the slot holds 0 and must not be read again.
@@ -95,7 +96,7 @@ partial class Module
 		*(int*)t = 0;
 	}
 	
-	public static unsafe k* set_handle(k* t, InLibraryIntermediary ilic)
+	public static unsafe Handle* set_handle(Handle* t, InLibraryIntermediary ilic)
 	{
 		GCHandle h = GCHandle.FromIntPtr(new IntPtr(*(int*)t));
 		// Only the target changes, so the stored value stays the same. Until this runs, get_handle
@@ -104,7 +105,7 @@ partial class Module
 		return t;
 	}
 	
-	public static unsafe InLibraryIntermediary get_handle(k* t)
+	public static unsafe InLibraryIntermediary get_handle(Handle* t)
 	{
 		GCHandle h = GCHandle.FromIntPtr(new IntPtr(*(int*)t));
 		return (InLibraryIntermediary)h.Target;

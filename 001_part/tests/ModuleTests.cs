@@ -19,11 +19,11 @@ public unsafe class ModuleTests
 	{
 		var p = (NativeObjectPointer*)Module.@new((uint)sizeof(NativeObjectPointer));
 		Module.init_native_object_pointer(p);
-		Assert.Null(Module.get_handle((k*)p));
+		Assert.Null(Module.get_handle((Handle*)p));
 
 		var plugin = new InLibraryIntermediary();
-		Module.set_handle((k*)p, plugin);
-		Assert.Same(plugin, Module.get_handle((k*)p));
+		Module.set_handle((Handle*)p, plugin);
+		Assert.Same(plugin, Module.get_handle((Handle*)p));
 
 		var handle = GCHandle.FromIntPtr(new IntPtr(p->handle.handle));
 		Module.cleanup_native_object_pointer(p, 0);
