@@ -88,12 +88,11 @@ Class BackgroundThreadClass
         Try
 
             'Return the response to the event call as a string
-            Dim o(2) As Object : o(0) = EventSource : o(1) = EventName : o(2) = EventData
+            Dim Params(2) As Object : Params(0) = EventSource : Params(1) = EventName : Params(2) = EventData
             ' EventCallback receives source, name and data as three arguments, and its result is
             ' converted to String. A missing callback or a failing handler is reported and the
             ' call returns Nothing, so the monitor loop keeps running.
-            Dim r As Object = EventCallback.DynamicInvoke(o), s As String = r
-            Return s
+            Return EventCallback.DynamicInvoke(Params)
 
         Catch ex As Exception
             'Report the exception
@@ -172,8 +171,7 @@ Class BackgroundThreadClass
                 Dim value As Single = perfCounter.NextValue
 
                 'Add the measurement to the sum
-                Dim singleValue As Single = value.ToString
-                sum += singleValue
+                sum += value
                 ' NextValue reports the rate since the previous call, so this sleep sets each
                 ' sample's interval. The ten samples block this thread for about 0.75 s. The
                 ' function never assigns its return value, so callers read CPUUsage through
@@ -315,9 +313,9 @@ Class BackgroundThreadClass
                 Dim tType As UInteger
 
                 'Output the diagnostic information
-                Dim x As System.Management.PropertyData
-                x = objDisk.Properties("DeviceID")
-                Debug.WriteLine("Itemizing properties for disk '" & x.Value & "'")
+                Dim DeviceIdProperty As System.Management.PropertyData
+                DeviceIdProperty = objDisk.Properties("DeviceID")
+                Debug.WriteLine("Itemizing properties for disk '" & DeviceIdProperty.Value & "'")
                 For Each diskProperty As System.Management.PropertyData In objDisk.Properties
                     Debug.WriteLine("Property '" & diskProperty.Name & "' found.")
                 Next
@@ -326,10 +324,10 @@ Class BackgroundThreadClass
                 tType = DirectCast(objDisk("DriveType"), UInteger)
 
                 'Get the needed data
-                If tType.ToString = "3" Or tType.ToString = "4" Then
+                If tType = 3 Or tType = 4 Then
 
                     'Make local variables to hold the current items
-                    DriveName = CStr(x.Value)
+                    DriveName = CStr(DeviceIdProperty.Value)
                     ' Only DriveType 3 (local disk) and 4 (network drive) reach this point, so
                     ' removable and optical drives are skipped. DeviceID is the letter with a
                     ' colon, such as "C:", so its first character is the letter tested below.
@@ -400,7 +398,7 @@ Class BackgroundThreadClass
                 If RegistryParts.Length = 4 Then
 
                     'Valid registry reading request
-                    Dim RegistryBaseRoot As String = UCase(RegistryParts(0)), RegistryBase As String = UCase(RegistryParts(1)), RegistryRoot As String = UCase(RegistryParts(2)), RegistryTail As String
+                    Dim RegistryBase As String = UCase(RegistryParts(1)), RegistryRoot As String = UCase(RegistryParts(2)), RegistryTail As String
                     RegistryTail = UCase(RegistryParts(3))
 
                     'Open the key as required from the registry
@@ -475,7 +473,7 @@ Class BackgroundThreadClass
                 If RegistryParts.Length = 4 Then
 
                     'Valid registry writing request
-                    Dim RegistryBaseRoot As String = UCase(RegistryParts(0)), RegistryBase As String = UCase(RegistryParts(1)), RegistryRoot As String = UCase(RegistryParts(2)), RegistryTail As String
+                    Dim RegistryBase As String = UCase(RegistryParts(1)), RegistryRoot As String = UCase(RegistryParts(2)), RegistryTail As String
                     RegistryTail = UCase(RegistryParts(3))
 
                     'Open the key as required from the registry
@@ -518,8 +516,8 @@ Class BackgroundThreadClass
         Try
 
             'Make the needed local variables
-            Dim GraphWidth As Integer = 1024.0
-            Dim GraphHeight As Integer = 750.0
+            Dim GraphWidth As Integer = 1024
+            Dim GraphHeight As Integer = 750
             Dim HeightModifier As Integer = 7
 
             Dim GraphicalImage As Bitmap = New Bitmap(GraphWidth, GraphHeight)
@@ -535,8 +533,7 @@ Class BackgroundThreadClass
             If DriveCount > 0 Then
 
                 'Define the common point
-                Dim NewPoint As New PointF(535, 20)
-                CurrentLocation = NewPoint
+                CurrentLocation = New PointF(535, 20)
 
                 'Create a vertical string format
                 Dim ContentFormat As New StringFormat
@@ -562,11 +559,10 @@ Class BackgroundThreadClass
                     If DriveList(i).ShowThisEntry Then
 
                         'Make the needed local variables
-                        Dim DiskSpace As String = DriveList(i).DriveSpace.ToString, DiskSize As String = DriveList(i).DriveSize.ToString
                         Dim FreeSpaceMB, TotalSpaceMB, DiskUsageStatistic, DiskSpaceBytes, DiskSizeBytes As Long
 
                         'Convert the items
-                        DiskSpaceBytes = CLng(DiskSpace) : DiskSizeBytes = CLng(DiskSize)
+                        DiskSpaceBytes = CLng(DriveList(i).DriveSpace) : DiskSizeBytes = CLng(DriveList(i).DriveSize)
 
                         'Convert from bytes --> KB --> MB
                         FreeSpaceMB = CLng(DiskSpaceBytes / 1024 / 1024)
@@ -603,8 +599,7 @@ Class BackgroundThreadClass
 
                         'Draw the text
                         Dim LabelFont As New Font("Tahoma", LabelFontSize, FontStyle.Bold)
-                        NewPoint = New PointF(i * GraphGridSize + 5, 150)
-                        CurrentLocation = NewPoint
+                        CurrentLocation = New PointF(i * GraphGridSize + 5, 150)
                         GraphicsObjectGraph.DrawString(DriveList(i).DriveName, LabelFont, New SolidBrush(TextColor), CurrentLocation)
                         ' The volume name is drawn vertically, 96 px below the drive name.
                         CurrentLocation.Y += 96
@@ -662,8 +657,8 @@ Class BackgroundThreadClass
         Try
 
             'Make the needed local variables
-            Dim GraphWidth As Integer = 1024.0
-            Dim GraphHeight As Integer = 750.0
+            Dim GraphWidth As Integer = 1024
+            Dim GraphHeight As Integer = 750
             Dim GraphicalImage As Bitmap = New Bitmap(GraphWidth, GraphHeight)
             Dim GraphicsObjectGraph As Graphics = Graphics.FromImage(GraphicalImage)
 
@@ -693,7 +688,7 @@ Class BackgroundThreadClass
             Dim TextBuff As String, FirstOutput As Boolean = True, DriveNumber As Integer = 0
 
             'Make the needed local variables
-            Dim DiskSpace, DiskSize, DiskGB As String, DiskUsageStatistic, DiskSpaceBytes, DiskSizeBytes, DiskUsedBytes As Long
+            Dim DiskGB As String, DiskUsageStatistic, DiskSpaceBytes, DiskSizeBytes, DiskUsedBytes As Long
 
             'Create the monitoring items
             CreateMonitoredElementList()
@@ -725,11 +720,8 @@ Class BackgroundThreadClass
                     'Only draw if we should
                     If DriveList(i).ShowThisEntry Then
 
-                        'Get the information
-                        DiskSpace = DriveList(i).DriveSpace.ToString : DiskSize = DriveList(i).DriveSize.ToString
-
                         'Convert the items
-                        DiskSpaceBytes = CLng(DiskSpace) : DiskSizeBytes = CLng(DiskSize) : DiskUsedBytes = DiskSizeBytes - DiskSpaceBytes
+                        DiskSpaceBytes = CLng(DriveList(i).DriveSpace) : DiskSizeBytes = CLng(DriveList(i).DriveSize) : DiskUsedBytes = DiskSizeBytes - DiskSpaceBytes
 
                         'Convert from bytes --> KB --> MB
                         Dim FreeSpaceMB As Long = CLng(DiskSpaceBytes / 1024 / 1024)
@@ -800,8 +792,8 @@ Class BackgroundThreadClass
                                 SingleLineDisplay = TextualMessage
                                 SingleLineDisplay = SingleLineDisplay.Replace("[drivename]", DriveList(i).DriveName)
                                 SingleLineDisplay = SingleLineDisplay.Replace("[volumename]", DriveList(i).VolumeName)
-                                SingleLineDisplay = SingleLineDisplay.Replace("[percentused]", "" & CStr(100 - DiskUsageStatistic))
-                                SingleLineDisplay = SingleLineDisplay.Replace("[percentremaining]", "" & CStr(DiskUsageStatistic))
+                                SingleLineDisplay = SingleLineDisplay.Replace("[percentused]", CStr(100 - DiskUsageStatistic))
+                                SingleLineDisplay = SingleLineDisplay.Replace("[percentremaining]", CStr(DiskUsageStatistic))
                                 SingleLineDisplay = SingleLineDisplay.Replace("[gbremaining]", DiskGB)
                                 SingleLineDisplay = SingleLineDisplay.Replace("[gbused]", DiskUsedGB)
                                 SingleLineDisplay = SingleLineDisplay.Replace("[gbtotal]", TotalSpaceGB)
@@ -994,13 +986,13 @@ Class BackgroundThreadClass
     ''' to 100 the alarm colour. -1 is reserved for the empty box background, and any other value
     ''' falls back to the alarm colour.
     ''' </summary>
-    Private Function GetColor(ByVal itemIndex As Integer) As Color
+    Private Function GetColor(ByVal UsedPercentage As Integer) As Color
         'This routine is used to determine the color of any usage statistics
 
         Try
 
             'Select the proper item based on the percentage
-            Select Case itemIndex
+            Select Case UsedPercentage
                 Case 0 To 50
                     Return GraphItemClearColor
                 Case 51 To 75

@@ -169,7 +169,6 @@ Public Class Plugin
                             SystemInformation.VirtualScreen.ToString)
 
             'Enumerate the various screen
-            Dim TheScreens() As Screen = Screen.AllScreens
             ' Screens are numbered from 1. Index 0 of MonitorBounds is never filled.
             MonitorCount = 0
             For Each TheScreen As Screen In Screen.AllScreens
@@ -343,8 +342,7 @@ Public Class Plugin
     Public Function DrawDiskUsageStatisticsText() As String
         Try
             'Get and return the text
-            Dim NewText As String = EventManager.DrawDiskUsageStatisticsText()
-            Return NewText
+            Return EventManager.DrawDiskUsageStatisticsText()
         Catch ex As Exception
             ReportException(ex)
         End Try
@@ -371,8 +369,7 @@ Public Class Plugin
     Public Function DrawDriveCount() As String
         Try
             'Get and report the number of drives on the machine
-            Dim DriveCount As String = EventManager.DrawDriveCount()
-            Return DriveCount
+            Return EventManager.DrawDriveCount()
         Catch ex As Exception
             ReportException(ex)
         End Try

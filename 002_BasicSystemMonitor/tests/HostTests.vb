@@ -1,5 +1,5 @@
 ''' <summary>
-''' The host's jobs, through InLibraryIntermediary as the bridge hands it to the host.
+''' The host's calls, through InLibraryIntermediary as the bridge hands it to the host.
 ''' </summary>
 Public Class HostTests
     Implements IDisposable
